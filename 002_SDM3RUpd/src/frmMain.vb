@@ -805,6 +805,47 @@ Public Class frmMain
 
     End Function
 
+    ''' <summary>
+    ''' Frame sum: the two's complement of the byte sum of STX through ETX.
+    ''' </summary>
+    Private Function CalcSum(ByVal frame As String) As Integer
+        Dim sum As Integer = 0
+        Dim c As Char
+
+        For Each c In frame
+            sum = sum + AscW(c)
+        Next
+        Return (&H100 - (sum And &HFF)) And &HFF
+    End Function
+
+    ''' <summary>
+    ''' True only for a whole reply frame, STX ... ETX, two sum digits and EOT, whose sum digits match
+    ''' CalcSum over STX through ETX. An empty or cut-off reply gives False.
+    ''' </summary>
+    Private Function CheckSum(ByVal strResp As String) As Boolean
+        Dim etxPos As Integer = strResp.IndexOf(Chr(&H3))
+
+        If Not strResp.StartsWith(Chr(&H2)) OrElse etxPos < 0 OrElse strResp.Length <> etxPos + 4 _
+        OrElse strResp(etxPos + 3) <> Chr(&H4) Then
+            Return False
+        End If
+        Return strResp.Substring(etxPos + 1, 2) = CalcSum(strResp.Substring(0, etxPos + 1)).ToString("X2")
+    End Function
+
+    ''' <summary>
+    ''' Reply data: the text after STX, the four-character address and the echoed five-character
+    ''' command (offset 10), up to ETX. A short reply gives "".
+    ''' </summary>
+    Private Function GetCmdData(ByVal strResp As String) As String
+        Dim data As String = Mid(strResp, 11)
+        Dim etxPos As Integer = data.IndexOf(Chr(&H3))
+
+        If etxPos >= 0 Then
+            data = data.Substring(0, etxPos)
+        End If
+        Return data
+    End Function
+
     Private Function cnvBlkStartAddrToNo(ByVal addr As UInt32, ByRef blkNo As UInt32) As Boolean
         Dim idx As Int16
         Dim result As Boolean = False 'default
