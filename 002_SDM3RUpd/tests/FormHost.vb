@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The one frmMain of the test run, shown on a thread of its own as the program shows its main
-''' form, with its Load handler run in the test folder that holds the shipped ini. Each call goes
+''' form, with its Load handler run in the test folder that holds the shipped ini. Every call goes
 ''' through the form's own thread.
 ''' </summary>
 Public Class FormHost
@@ -27,9 +27,58 @@ Public Class FormHost
         Return Form.Invoke(New Func(Of Object)(Function() member.Invoke(Form, args)))
     End Function
 
-    ''' <summary>The Text of the named control, read on the form's thread.</summary>
+    ''' <summary>Reads or changes the named control on the form's thread.</summary>
+    Public Shared Function OnControl(ByVal name As String, ByVal action As Func(Of Control, Object)) As Object
+        Return Form.Invoke(New Func(Of Object)(Function() action(Form.Controls.Find(name, True)(0))))
+    End Function
+
     Public Shared Function Text(ByVal name As String) As String
-        Return Form.Invoke(New Func(Of Object)(Function() Form.Controls.Find(name, True)(0).Text))
+        Return OnControl(name, Function(c) c.Text)
+    End Function
+
+    ''' <summary>
+    ''' Clicks the named button and answers OK to every message box shown until its handler
+    ''' returns; duringRun, if given, is called once the click has started.
+    ''' </summary>
+    Public Shared Sub Press(ByVal button As String, Optional ByVal duringRun As Action = Nothing)
+        Dim done As Boolean = False
+        Dim answerer As New Threading.Thread(Sub()
+                                                 Dim box As Form
+                                                 If duringRun IsNot Nothing Then duringRun()
+                                                 Do Until done
+                                                     For Each box In Application.OpenForms.Cast(Of Form).ToArray()
+                                                         If box IsNot Form AndAlso box.Modal Then
+                                                             box.BeginInvoke(New Action(Sub() box.DialogResult = DialogResult.OK))
+                                                         End If
+                                                     Next
+                                                     Threading.Thread.Sleep(200)
+                                                 Loop
+                                             End Sub)
+        answerer.IsBackground = True
+        answerer.Start()
+        OnControl(button, Function(c)
+                              DirectCast(c, Button).PerformClick()
+                              Return Nothing
+                          End Function)
+        done = True
+        answerer.Join()
+    End Sub
+
+    ''' <summary>Waits up to the given seconds for the condition, and tells whether it came.</summary>
+    Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
+        Dim until As DateTime = Now.AddSeconds(seconds)
+        Do Until condition()
+            If Now > until Then
+                Return False
+            End If
+            Threading.Thread.Sleep(200)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>Text logged to the form's list since the given length of it.</summary>
+    Public Shared Function LogSince(ByVal start As Integer) As String
+        Return Text("rxtLog").Substring(start)
     End Function
 End Class
 
