@@ -18,6 +18,9 @@ Public Class FormHost
         ui.SetApartmentState(Threading.ApartmentState.STA)
         ui.Start()
         shown.WaitOne()
+        Dim answerer As New Threading.Thread(AddressOf AnswerBoxes)
+        answerer.IsBackground = True
+        answerer.Start()
         Return created
     End Function
 
@@ -37,31 +40,34 @@ Public Class FormHost
     End Function
 
     ''' <summary>
-    ''' Clicks the named button and answers OK to every message box shown until its handler
-    ''' returns; duringRun, if given, is called once the click has started.
+    ''' Clicks the named button on the form's thread; duringRun, if given, runs on a thread of its
+    ''' own meanwhile.
     ''' </summary>
     Public Shared Sub Press(ByVal button As String, Optional ByVal duringRun As Action = Nothing)
-        Dim done As Boolean = False
-        Dim answerer As New Threading.Thread(Sub()
-                                                 Dim box As Form
-                                                 If duringRun IsNot Nothing Then duringRun()
-                                                 Do Until done
-                                                     For Each box In Application.OpenForms.Cast(Of Form).ToArray()
-                                                         If box IsNot Form AndAlso box.Modal Then
-                                                             box.BeginInvoke(New Action(Sub() box.DialogResult = DialogResult.OK))
-                                                         End If
-                                                     Next
-                                                     Threading.Thread.Sleep(200)
-                                                 Loop
-                                             End Sub)
-        answerer.IsBackground = True
-        answerer.Start()
+        If duringRun IsNot Nothing Then
+            Dim other As New Threading.Thread(Sub() duringRun())
+            other.IsBackground = True
+            other.Start()
+        End If
         OnControl(button, Function(c)
                               DirectCast(c, Button).PerformClick()
                               Return Nothing
                           End Function)
-        done = True
-        answerer.Join()
+    End Sub
+
+    ''' <summary>
+    ''' Answers OK to every message box the form shows, as the user does, for the whole run.
+    ''' </summary>
+    Private Shared Sub AnswerBoxes()
+        Dim box As Form
+        Do
+            For Each box In Application.OpenForms.Cast(Of Form).ToArray()
+                If box IsNot Form AndAlso box.Modal Then
+                    box.BeginInvoke(New Action(Sub() box.DialogResult = DialogResult.OK))
+                End If
+            Next
+            Threading.Thread.Sleep(200)
+        Loop
     End Sub
 
     ''' <summary>Waits up to the given seconds for the condition, and tells whether it came.</summary>

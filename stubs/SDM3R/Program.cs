@@ -71,6 +71,12 @@ namespace SDM3R
             }
             cfmakeraw(termios);
             tcsetattr(slave, 0, termios);
+            // A link left by a stand-in that was killed is taken over; a real device node is not.
+            var leftLink = new UnixSymbolicLinkInfo(portPath);
+            if (leftLink.Exists && leftLink.IsSymbolicLink)
+            {
+                leftLink.Delete();
+            }
             if (Syscall.symlink(slavePath, portPath) != 0)
             {
                 Console.Error.WriteLine("can't link {0}: {1}", portPath, Stdlib.GetLastError());
