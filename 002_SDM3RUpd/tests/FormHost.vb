@@ -82,12 +82,31 @@ Public Class FormHost
         Return True
     End Function
 
-    ''' <summary>Text logged to the form's list since the given length of it.</summary>
-    Public Shared Function LogSince(ByVal start As Integer) As String
-        Return Text("rxtLog").Substring(start)
+    ''' <summary>Waits for the text to be logged to the form's list after its first start characters.</summary>
+    Public Shared Function Logged(ByVal start As Integer, ByVal logText As String) As Boolean
+        Return WaitFor(Function() Text("rxtLog").Substring(start).Contains(logText), 10)
     End Function
 End Class
 
 <CollectionDefinition("frmMain", DisableParallelization:=True)>
 Public Class FormCollection
+    Implements ICollectionFixture(Of CheckSumBesideHost)
+End Class
+
+''' <summary>
+''' The program starts CheckSum.exe from its own folder, which in a test run is the test host's:
+''' the replacement is put there for the run.
+''' </summary>
+Public Class CheckSumBesideHost
+    Implements IDisposable
+
+    Private ReadOnly m_Path As String = IO.Path.Combine(Application.StartupPath, "CheckSum.exe")
+
+    Public Sub New()
+        IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CheckSum.exe"), m_Path, True)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.File.Delete(m_Path)
+    End Sub
 End Class
