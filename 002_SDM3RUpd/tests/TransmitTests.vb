@@ -17,6 +17,14 @@ Public Class TransmitTests
         Assert.True(Instrument.Dropped())
     End Sub
 
+    ''' <summary>Plugs the instrument in, waits for the form to read it and chooses the firmware.</summary>
+    Private Function Plug(ByVal pNo As String) As Instrument
+        Dim plugged As New Instrument(m_Flash, pNo)
+        Assert.True(Instrument.Detected())
+        Firmware.Choose(m_Firmware)
+        Return plugged
+    End Function
+
     Private Shared Function LogLength() As Integer
         Return FormHost.Text("rxtLog").Length
     End Function
@@ -29,9 +37,7 @@ Public Class TransmitTests
     Public Sub StartWritesTheFirmwareSoThatTheRestartedInstrumentHasTheTargetSum()
         Dim start As Integer
 
-        Using New Instrument(m_Flash, "06085")
-            Assert.True(Instrument.Detected())
-            Firmware.Choose(m_Firmware)
+        Using Plug("06085")
             Assert.True(Enabled("btnStart"))
             start = LogLength()
             FormHost.Press("btnStart")
@@ -50,9 +56,7 @@ Public Class TransmitTests
     Public Sub StartRefusesAnInstrumentOfAnOldVersion()
         Dim start As Integer
 
-        Using New Instrument(m_Flash, "05831")
-            Assert.True(Instrument.Detected())
-            Firmware.Choose(m_Firmware)
+        Using Plug("05831")
             start = LogLength()
             FormHost.Press("btnStart")
             Assert.True(FormHost.Logged(start, "Old version."))
@@ -64,9 +68,7 @@ Public Class TransmitTests
     Public Sub CancelStopsTheTransferAndStartRunsAgain()
         Dim start As Integer
 
-        Using New Instrument(m_Flash, "06085")
-            Assert.True(Instrument.Detected())
-            Firmware.Choose(m_Firmware)
+        Using Plug("06085")
             start = LogLength()
             FormHost.Press("btnStart", Sub()
                                            FormHost.WaitFor(Function() FormHost.OnControl("pBar", Function(c) DirectCast(c, ProgressBar).Value) >= 20, 60)
