@@ -6,12 +6,13 @@ Public Class FileChoiceTests
         Dim named As String = IO.Path.Combine(folder, "SDM3R_06090.mot")
         Dim unnamed As String = IO.Path.Combine(folder, "SDM3R_new.mot")
         Dim sum As String = Firmware.Write(named, &HFFE00000UI, 1024)
+        Dim start As Integer = FormHost.LogLength()
         IO.File.Copy(named, unnamed, True)
 
         Firmware.Choose(named)
         Assert.Equal("06090", FormHost.Text("txtPnoNew"))
         Assert.Equal(sum, FormHost.Text("txtSumNew"))
-        Assert.Contains("SDM3R_06090.mot selected.", FormHost.Text("rxtLog"))
+        Assert.True(FormHost.Logged(start, "SDM3R_06090.mot selected."))
 
         Firmware.Choose(unnamed)
         Assert.Equal("", FormHost.Text("txtPnoNew"))

@@ -82,6 +82,10 @@ Public Class FormHost
         Return True
     End Function
 
+    Public Shared Function LogLength() As Integer
+        Return Text("rxtLog").Length
+    End Function
+
     ''' <summary>Waits for the text to be logged to the form's list after its first start characters.</summary>
     Public Shared Function Logged(ByVal start As Integer, ByVal logText As String) As Boolean
         Return WaitFor(Function() Text("rxtLog").Substring(start).Contains(logText), 10)

@@ -3,6 +3,7 @@ Public Class InstrumentTests
     <Fact>
     Public Sub AutoDetectReadsThePluggedInstrumentAndUnpluggingClearsIt()
         Dim flash As String = IO.Path.GetTempFileName()
+        Dim start As Integer = FormHost.LogLength()
         IO.File.Delete(flash)
 
         Using New Instrument(flash, "06085")
@@ -18,6 +19,6 @@ Public Class InstrumentTests
         Assert.True(Instrument.Dropped())
         Assert.Equal("", FormHost.Text("txtModel"))
         Assert.Equal("", FormHost.Text("txtSumNow"))
-        Assert.Contains(Instrument.PORT & " SDM-3R disconnected.", FormHost.Text("rxtLog"))
+        Assert.True(FormHost.Logged(start, Instrument.PORT & " SDM-3R disconnected."))
     End Sub
 End Class

@@ -25,10 +25,6 @@ Public Class TransmitTests
         Return plugged
     End Function
 
-    Private Shared Function LogLength() As Integer
-        Return FormHost.Text("rxtLog").Length
-    End Function
-
     Private Shared Function Enabled(ByVal name As String) As Boolean
         Return FormHost.OnControl(name, Function(c) c.Enabled)
     End Function
@@ -39,7 +35,7 @@ Public Class TransmitTests
 
         Using Plug("06085")
             Assert.True(Enabled("btnStart"))
-            start = LogLength()
+            start = FormHost.LogLength()
             FormHost.Press("btnStart")
             Assert.True(FormHost.Logged(start, "Transmission complete."))
         End Using
@@ -57,7 +53,7 @@ Public Class TransmitTests
         Dim start As Integer
 
         Using Plug("05831")
-            start = LogLength()
+            start = FormHost.LogLength()
             FormHost.Press("btnStart")
             Assert.True(FormHost.Logged(start, "Old version."))
             Assert.False(IO.File.Exists(m_Flash))
@@ -69,7 +65,7 @@ Public Class TransmitTests
         Dim start As Integer
 
         Using Plug("06085")
-            start = LogLength()
+            start = FormHost.LogLength()
             FormHost.Press("btnStart", Sub()
                                            FormHost.WaitFor(Function() FormHost.OnControl("pBar", Function(c) DirectCast(c, ProgressBar).Value) >= 20, 60)
                                            FormHost.Press("btnAbort")
@@ -79,7 +75,7 @@ Public Class TransmitTests
             Assert.True(FormHost.OnControl("btnStart", Function(c) c.Visible))
             Assert.True(Enabled("txtFilePath"))
 
-            start = LogLength()
+            start = FormHost.LogLength()
             FormHost.Press("btnStart")
             Assert.True(FormHost.Logged(start, "Transmission complete."))
         End Using
