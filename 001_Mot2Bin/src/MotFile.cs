@@ -340,17 +340,14 @@ namespace Mot2Bin
                                     {
                                         readingFlag = true;
                                     }
-                                    // Only the start address of the latest in-range record is
-                                    // kept, not its end.
-                                    bottomAddr = addr;
+                                    // The end of the latest in-range record, one past its last
+                                    // data byte: its count less the address and checksum bytes.
+                                    bottomAddr = addr + (UInt64)(Convert.ToInt32(line.Substring(2, 2), 16) - skip_len - 1);
                                 }
                                 else
                                 {
                                     if (readingFlag == true)
                                     {
-                                        // A fixed 0x10 is added on leaving the range, which
-                                        // assumes the last in-range record held 16 bytes.
-                                        bottomAddr = bottomAddr + 0x10;
                                         // Only the first contiguous in-range run counts; later
                                         // records are never read.
                                         break;

@@ -78,7 +78,7 @@ namespace Mot2Bin.Tests
         }
 
         [Fact]
-        public void GetBottomAddrInUserAppGivesTheLastRecordOfTheFirstRunInRangePlus0x10()
+        public void GetBottomAddrInUserAppGivesTheEndOfTheLastRecordOfTheFirstRunInRange()
         {
             WriteMot(Record('2', 0x0F0000, 0x01),
                      Record('2', 0x100000, new byte[16]),
@@ -87,6 +87,12 @@ namespace Mot2Bin.Tests
                      Record('2', 0x100100, 0x03));
 
             Assert.Equal(0x100020UL, new Mot2BinLibrary().GetBottomAddrInUserApp(path, 0x100000, 0x1FFFFF));
+
+            // A last record of 4 bytes, with the run going on to the end of the file.
+            WriteMot(Record('2', 0x100000, new byte[16]),
+                     Record('2', 0x100010, 1, 2, 3, 4));
+
+            Assert.Equal(0x100014UL, new Mot2BinLibrary().GetBottomAddrInUserApp(path, 0x100000, 0x1FFFFF));
         }
 
         [Theory]
