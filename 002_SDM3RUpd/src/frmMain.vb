@@ -468,11 +468,14 @@ Public Class frmMain
                     End If
                 End If
             Next
+            queryCollection.Dispose()
+            searcher.Dispose()
 
-            ' Entries still non-empty in listedCOM are ports no longer found. They are removed
+            ' Entries still non-empty in listedCOM are ports no longer found; in manual mode, which
+            ' lists every serial port, only those the machine no longer has. They are removed
             ' from the highest index down, so RemoveAt does not shift entries not yet visited.
             For i = cmbCOM.Items.Count - 1 To 0 Step -1
-                If listedCOM(i) <> "" Then
+                If listedCOM(i) <> "" AndAlso (chkAutoDetect.Checked OrElse Array.IndexOf(System.IO.Ports.SerialPort.GetPortNames, listedCOM(i)) < 0) Then
                     cmbCOM_Remove(i)
                     WriteLogList(listedCOM(i) & " SDM-3R disconnected.", Color.Green)
                 End If
@@ -1352,7 +1355,7 @@ ERR_END:
         If Me.InvokeRequired Then
             Me.Invoke(New DelegateInt(AddressOf cmbCOM_Remove_), idx)
         Else
-            cmbCOM_Remove(idx)
+            cmbCOM_Remove_(idx)
         End If
     End Sub
 
@@ -1462,11 +1465,11 @@ ERR_END:
 
         Me.Cursor = Cursors.WaitCursor
 
-        SerialPort1.PortName = cmbCOM.Text
-        SerialPort1.Open()
-        '
-        '---------------------
         Try
+            SerialPort1.PortName = cmbCOM.Text
+            SerialPort1.Open()
+            '
+            '---------------------
 
             'FWで、ERRを返すミスがあるので、判断をコメント
             'VS RC,I,コマンドの戻りデータで判断

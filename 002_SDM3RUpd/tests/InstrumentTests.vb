@@ -21,4 +21,46 @@ Public Class InstrumentTests
         Assert.Equal("", FormHost.Text("txtSumNow"))
         Assert.True(FormHost.Logged(start, Instrument.PORT & " SDM-3R disconnected."))
     End Sub
+
+    <Fact>
+    Public Sub ManualChoiceKeepsTheListedPortsAndTakesTheChoiceOfAPortThatIsGone()
+        Dim flash As String = IO.Path.GetTempFileName()
+        Dim start As Integer = FormHost.LogLength()
+        Dim listed As Integer
+        Dim plugged As Instrument
+        IO.File.Delete(flash)
+
+        AutoDetect(False)
+        Try
+            ' Every serial port of the machine is listed, not only instruments, and stays so.
+            FormHost.Run("cmbCOM_DropDown", Nothing, EventArgs.Empty)
+            listed = PortCount()
+            Assert.NotEqual(0, listed)
+            Threading.Thread.Sleep(3000)
+            Assert.Equal(listed, PortCount())
+            Assert.DoesNotContain("disconnected", FormHost.Text("rxtLog").Substring(start))
+
+            plugged = New Instrument(flash, "06085")
+            FormHost.Run("cmbCOM_DropDown", Nothing, EventArgs.Empty)
+            FormHost.OnControl("cmbCOM", Function(c)
+                                             plugged.Dispose()
+                                             DirectCast(c, ComboBox).SelectedItem = Instrument.PORT
+                                             Return Nothing
+                                         End Function)
+            Assert.Equal(Cursors.Default, FormHost.OnControl("cmbCOM", Function(c) c.FindForm().Cursor))
+        Finally
+            AutoDetect(True)
+        End Try
+    End Sub
+
+    Private Shared Sub AutoDetect(ByVal checked As Boolean)
+        FormHost.OnControl("chkAutoDetect", Function(c)
+                                                DirectCast(c, CheckBox).Checked = checked
+                                                Return Nothing
+                                            End Function)
+    End Sub
+
+    Private Shared Function PortCount() As Integer
+        Return FormHost.OnControl("cmbCOM", Function(c) DirectCast(c, ComboBox).Items.Count)
+    End Function
 End Class
