@@ -958,8 +958,7 @@ Public Class frmMain
             End If
 
             ' VP data is parsed as a decimal integer, and anything below TARGET_ROM_VER is
-            ' refused. A non-numeric reply throws; the empty Catch absorbs it and the method
-            ' returns False.
+            ' refused. A non-numeric reply throws; the Catch logs it and the method returns False.
             If Int64.Parse(GetCmdData(strResp)) < TARGET_ROM_VER Then
                 WriteLogList("Old version.", Color.Red)
                 Exit Try
@@ -971,8 +970,9 @@ Public Class frmMain
             ' SDM MOT File Data Length
             cntAllBytes = MotFileLib.GetDataLength(True)
 
-            ' SDM MOT File Data 32KB Blocks
-            cntMotBlocks = cntAllBytes \ FLASH_SIZE_BLOCK_32KB
+            ' SDM MOT File Data 32KB Blocks, and the block after the last whole one, which the
+            ' loop below visits too
+            cntMotBlocks = cntAllBytes \ FLASH_SIZE_BLOCK_32KB + 1
 
             ' SDM MOT File Data Blocks per 256 BYTES
             endBlkCntPc = cntAllBytes \ FLASH_SIZE_PAGE
@@ -1004,6 +1004,7 @@ Public Class frmMain
             Or CheckSum(strResp) = False _
             Or GetCmdData(strResp) = strBinData & Chr(&H15) Then
                 WriteLogList("Comm fail (ENS).", Color.Transparent)
+                Exit Try
             End If
 
             ret2Sts = True
@@ -1023,9 +1024,10 @@ Public Class frmMain
             Me.pBar.Maximum = 100
             Do While True
                 ' Progress is weighted as one unit per 256-byte page plus Blk_RATE units per 32KB
-                ' block. For a 0x100000-byte image, cntMotBlocks = 32 and endBlkCntPc = 4096, so
-                ' the divisor is 32 * 5 + 4096 = 4256. Each finished block then adds 128 + 5 = 133
-                ' to retriCount, and 32 blocks reach exactly 100.
+                ' block. For a 0x100000-byte image, cntMotBlocks = 33 and endBlkCntPc = 4096, so
+                ' the divisor is 33 * 5 + 4096 = 4261. Each finished block then adds 128 + 5 = 133
+                ' to retriCount, and the block after them, only erased, adds the last 5 that reach
+                ' exactly 100.
                 nowPercentage = CUInt((retriCount * 100) / (cntMotBlocks * Blk_RATE + endBlkCntPc))
                 If oldPercentage <> nowPercentage Then
                     oldPercentage = nowPercentage
@@ -1089,6 +1091,12 @@ Public Class frmMain
                         If ret2Sts = False Then
                             WriteLogList(strErr, Color.Transparent)
                             retryCnt(MAX_RETRY_CNT) = retryCnt(MAX_RETRY_CNT) + 1
+                            ' The block is erased and written again from its first page, so the
+                            ' page counter, the address and the file position go back to it.
+                            sndBytes = sndBytes - loopCount
+                            startAddr = startAddr - loopCount * FLASH_SIZE_PAGE
+                            MotFileLib.ReadRewind()
+                            MotFileLib.Read((sndBytes - startBlkCntTarget) * FLASH_SIZE_PAGE)
                             Exit For
                         End If
 
@@ -1161,6 +1169,8 @@ Public Class frmMain
                 End If
             End If
         Catch ex As Exception
+            WriteLogList("Comm fail (" & ex.Message & ").", Color.Transparent)
+            ret2Sts = False
         Finally
 
             ' This runs on success, failure, exception and the cancel GoTo alike, so SerialPort1

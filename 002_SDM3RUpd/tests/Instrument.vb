@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The SDM-3R stand-in, plugged in for a test: started on the default port with its flash in a
-''' file of the test's, unplugged (its standard input closed) when disposed.
+''' file of the test's, unplugged (its standard input closed) when disposed; refuse, if given, is
+''' its SDM3R_REFUSE, "<request start> <times>".
 ''' </summary>
 Public Class Instrument
     Implements IDisposable
@@ -9,11 +10,14 @@ Public Class Instrument
     Public Const SERIAL_NO As String = "T35T0001"
     Private ReadOnly m_Process As Process
 
-    Public Sub New(ByVal flashFile As String, ByVal pNo As String)
+    Public Sub New(ByVal flashFile As String, ByVal pNo As String, Optional ByVal refuse As String = Nothing)
         Dim start As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SDM3R.exe") & """ """ & flashFile & """ " & SERIAL_NO & " " & pNo)
         start.UseShellExecute = False
         start.RedirectStandardInput = True
         start.RedirectStandardOutput = True
+        If refuse IsNot Nothing Then
+            start.EnvironmentVariables("SDM3R_REFUSE") = refuse
+        End If
         m_Process = Process.Start(start)
         ' Its first line tells that the port is linked and registered.
         m_Process.StandardOutput.ReadLine()

@@ -18,8 +18,8 @@ Public Class TransmitTests
     End Sub
 
     ''' <summary>Plugs the instrument in, waits for the form to read it and chooses the firmware.</summary>
-    Private Function Plug(ByVal pNo As String) As Instrument
-        Dim plugged As New Instrument(m_Flash, pNo)
+    Private Function Plug(ByVal pNo As String, Optional ByVal refuse As String = Nothing) As Instrument
+        Dim plugged As New Instrument(m_Flash, pNo, refuse)
         Assert.True(Instrument.Detected())
         Firmware.Choose(m_Firmware)
         Return plugged
@@ -49,8 +49,31 @@ Public Class TransmitTests
     End Sub
 
     <Fact>
-    Public Sub StartRefusesAnInstrumentOfAnOldVersion()
+    Public Sub StartWritesASmallFirmwareAndWritesABlockAgainWhenOneOfItsPagesIsRefused()
+        ' 40 KB: a whole 32 KB block and a part of the next.
+        Dim small As String = IO.Path.Combine(m_Folder, "SDM3R_06091.mot")
+        Dim sum As String = Firmware.Write(small, &HFFE00000UI, &HA000)
         Dim start As Integer
+
+        ' The sixth page of the first block fails all three tries of one write.
+        Using Plug("06085", "EL,W,2005 3")
+            Firmware.Choose(small)
+            start = FormHost.LogLength()
+            FormHost.Press("btnStart")
+            Assert.True(FormHost.Logged(start, "Transmission complete."))
+        End Using
+        Assert.True(Instrument.Dropped())
+
+        Using New Instrument(m_Flash, "06085")
+            Assert.True(Instrument.Detected())
+            Assert.Equal(sum, FormHost.Text("txtSumNow"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartThatCanNotWriteWritesNothingAndSaysWhy()
+        Dim start As Integer
+        Dim plugged As Instrument
 
         Using Plug("05831")
             start = FormHost.LogLength()
@@ -58,6 +81,25 @@ Public Class TransmitTests
             Assert.True(FormHost.Logged(start, "Old version."))
             Assert.False(IO.File.Exists(m_Flash))
         End Using
+        Assert.True(Instrument.Dropped())
+
+        Using Plug("06085", "EN,S, 1")
+            start = FormHost.LogLength()
+            FormHost.Press("btnStart")
+            Assert.False(IO.File.Exists(m_Flash))
+            Assert.True(FormHost.Logged(start, "Communication failure."))
+        End Using
+        Assert.True(Instrument.Dropped())
+
+        ' Unplugged the moment before Start is pressed, before the scan has seen it go.
+        plugged = Plug("06085")
+        start = FormHost.LogLength()
+        FormHost.OnControl("btnStart", Function(c)
+                                           plugged.Dispose()
+                                           DirectCast(c, Button).PerformClick()
+                                           Return Nothing
+                                       End Function)
+        Assert.True(FormHost.Logged(start, "Communication failure."))
     End Sub
 
     <Fact>

@@ -3,6 +3,8 @@
 // key that the FTDI driver writes, and answers the updater's frame protocol with a 4 MB flash
 // (0xFFC00000-0xFFFFFFFF) that is kept in a file, as flash keeps its contents.
 //   mono SDM3R.exe <flash file> <serial no.> <P No.> [port path, default /dev/ttyUSB0]
+// SDM3R_REFUSE="<request start> <times>", as "EL,W,2005 3", has it refuse the first <times> requests
+// that start so, command and data, as a flash page that won't take its data or a locked area would.
 // Ending its standard input (Enter, end of file) or Ctrl+C unplugs it: the link and the key go.
 using System;
 using System.IO;
@@ -23,7 +25,8 @@ namespace SDM3R
         private const int PageSize = 256;
 
         private static readonly byte[] flash = new byte[FlashSize];
-        private static string flashPath, serialNo, pNo, portPath, deviceKey;
+        private static string flashPath, serialNo, pNo, portPath, deviceKey, refused;
+        private static int refusals;
 
         [DllImport("libc", SetLastError = true)] private static extern int posix_openpt(int flags);
         [DllImport("libc", SetLastError = true)] private static extern int grantpt(int fd);
@@ -44,6 +47,12 @@ namespace SDM3R
             serialNo = args[1];
             pNo = args[2];
             portPath = args.Length > 3 ? args[3] : "/dev/ttyUSB0";
+            string[] refuse = (Environment.GetEnvironmentVariable("SDM3R_REFUSE") ?? "").Split(' ');
+            if (refuse.Length == 2)
+            {
+                refused = refuse[0];
+                refusals = int.Parse(refuse[1]);
+            }
             deviceKey = @"SYSTEM\CurrentControlSet\Enum\FTDIBUS\VID_0403+PID_6001+" + serialNo.ToUpperInvariant() + "A";
 
             if (File.Exists(flashPath))
@@ -143,6 +152,11 @@ namespace SDM3R
                     || request.Substring(etx + 1, 2) != Sum(request.Substring(0, etx + 1)))
                 {
                     throw new FormatException("bad frame");
+                }
+                if (refusals > 0 && (command + data).StartsWith(refused))
+                {
+                    refusals--;
+                    throw new IOException("refused as told");
                 }
                 reply = Execute(command, data);
             }
