@@ -752,7 +752,7 @@ Public Class frmMain
         Dim ReadBuf() As Byte
         Dim TmpStr As String
         Dim i As Integer
-        Dim LoopCount As Integer
+        Dim EotPos As Integer
         Dim RcvBytes As Integer
         Dim retSts As Boolean = False
 
@@ -782,10 +782,10 @@ Public Class frmMain
                     strRecvData = strRecvData & TmpStr
 
                     ' Check End mark
-                    LoopCount = InStr(TmpStr, Chr(&H4))
+                    EotPos = InStr(TmpStr, Chr(&H4))
                     ' EOT is looked for only in the chunk just read. On timeout strRecvData is
                     ' cleared, so callers see "" together with False.
-                    If LoopCount > 0 Then
+                    If EotPos > 0 Then
                         retSts = True
                         Exit For
                     End If
@@ -890,7 +890,7 @@ Public Class frmMain
         Dim endBlkCntPc As UInt32
         Dim ret2Sts As Boolean
         Dim fwUpErr As Boolean = False
-        Dim sndBytes As UInt32
+        Dim pageNo As UInt32
         Dim cntAllBytes As UInt32
         Dim blkNo As UInt32
         Dim blkNoStart As UInt32
@@ -902,7 +902,7 @@ Public Class frmMain
         Dim intPercentage As UInt32
         Dim oldPercentage As UInt32
         Dim nowPercentage As UInt32 'use for "%"
-        Dim retriCount As UInt32
+        Dim progressCount As UInt32
         Dim motBlocksSent As UInt32
         Dim strCmd As String
         Dim writeCount As Integer
@@ -987,7 +987,7 @@ Public Class frmMain
             startBlkCntTarget = (startAddr - FLASH_ADDR1) \ FLASH_SIZE_PAGE
 
             ' Start Count
-            sndBytes = startBlkCntTarget
+            pageNo = startBlkCntTarget
 
             ' Set End Count
             endBlkCntTarget = (startAddr - FLASH_ADDR1) \ FLASH_SIZE_PAGE + cntAllBytes \ FLASH_SIZE_PAGE
@@ -1015,7 +1015,7 @@ Public Class frmMain
             ' = 128 pages.
             blkNo = blkNoStart
             motBlocksSent = 0
-            retriCount = 0
+            progressCount = 0
             oldPercentage = 0
             strErr = ""
             '
@@ -1026,9 +1026,9 @@ Public Class frmMain
                 ' Progress is weighted as one unit per 256-byte page plus Blk_RATE units per 32KB
                 ' block. For a 0x100000-byte image, cntMotBlocks = 33 and endBlkCntPc = 4096, so
                 ' the divisor is 33 * 5 + 4096 = 4261. Each finished block then adds 128 + 5 = 133
-                ' to retriCount, and the block after them, only erased, adds the last 5 that reach
-                ' exactly 100.
-                nowPercentage = CUInt((retriCount * 100) / (cntMotBlocks * Blk_RATE + endBlkCntPc))
+                ' to progressCount, and the block after them, only erased, adds the last 5 that
+                ' reach exactly 100.
+                nowPercentage = CUInt((progressCount * 100) / (cntMotBlocks * Blk_RATE + endBlkCntPc))
                 If oldPercentage <> nowPercentage Then
                     oldPercentage = nowPercentage
                 End If
@@ -1054,14 +1054,14 @@ Public Class frmMain
                     ret2Sts = False
                     Exit Do
                 End If
-                If sndBytes < endBlkCntTarget _
+                If pageNo < endBlkCntTarget _
                 Then
                     ' Block Write(Send to RAM).
                     For loopCount = 0 To (FLASH_SIZE_BLOCK_32KB \ FLASH_SIZE_PAGE) - 1
                         ' DoEvents keeps the form responsive while the transfer runs on the UI
                         ' thread, so the Cancel button can set m_Abort between pages.
                         My.Application.DoEvents()
-                        If sndBytes = endBlkCntTarget Then 'check end address already?
+                        If pageNo = endBlkCntTarget Then 'check end address already?
                             Exit For
                         End If
                         writeCount = FLASH_SIZE_PAGE
@@ -1085,24 +1085,23 @@ Public Class frmMain
                             Next
                         End If
                         strCmd2 = "EL,R," & addr1
-                        ' sndBytes is a page counter here, starting at startBlkCntTarget, not a
-                        ' byte count.
-                        ret2Sts = WriteWithVerify(strCmd, strCmd2, addr1, writeCount, sndBytes, strBin, strErr)
+                        ' pageNo counts pages from FLASH_ADDR1, starting at startBlkCntTarget.
+                        ret2Sts = WriteWithVerify(strCmd, strCmd2, addr1, writeCount, pageNo, strBin, strErr)
                         If ret2Sts = False Then
                             WriteLogList(strErr, Color.Transparent)
                             retryCnt(MAX_RETRY_CNT) = retryCnt(MAX_RETRY_CNT) + 1
                             ' The block is erased and written again from its first page, so the
                             ' page counter, the address and the file position go back to it.
-                            sndBytes = sndBytes - loopCount
+                            pageNo = pageNo - loopCount
                             startAddr = startAddr - loopCount * FLASH_SIZE_PAGE
                             MotFileLib.ReadRewind()
-                            MotFileLib.Read((sndBytes - startBlkCntTarget) * FLASH_SIZE_PAGE)
+                            MotFileLib.Read((pageNo - startBlkCntTarget) * FLASH_SIZE_PAGE)
                             Exit For
                         End If
 
                         ' Next Page.
                         sentPages = sentPages + 1
-                        sndBytes = sndBytes + 1
+                        pageNo = pageNo + 1
                         startAddr = startAddr + 256
 
                         'for Cancel
@@ -1114,22 +1113,22 @@ Public Class frmMain
 
 
                         ' Display Percentage.
-                        intPercentage = CUInt(((retriCount + loopCount) * 100) / (cntMotBlocks * Blk_RATE + endBlkCntPc))
+                        intPercentage = CUInt(((progressCount + loopCount) * 100) / (cntMotBlocks * Blk_RATE + endBlkCntPc))
                         Me.pBar.Value = intPercentage
                     Next
                     '
                     If ret2Sts Then
                         'normal end
-                        retriCount = retriCount + loopCount
+                        progressCount = progressCount + loopCount
                         ' When the For finishes without Exit For, loopCount is left at 128 (one
-                        ' past its last value), so a full block adds 128 to retriCount. A block
-                        ' cut short at the end of the data adds only the pages it sent.
+                        ' past its last value), so a full block adds 128 to progressCount. A
+                        ' block cut short at the end of the data adds only the pages it sent.
                         motBlocksSent = sentPages
                     End If
                 End If
 
                 If ret2Sts Then
-                    retriCount = retriCount + Blk_RATE
+                    progressCount = progressCount + Blk_RATE
                     blkNo = blkNo - 1
                 End If
 
@@ -1306,10 +1305,10 @@ ERR_END:
         End Try
     End Sub
 
-    Private Function isInPno(ByVal fname As String) As String
+    Private Function GetPnoInFileName(ByVal fname As String) As String
         Dim i As Integer
         Dim j As Integer
-        Dim ckstr1 As String = ""
+        Dim fnamePno As String = ""
         Dim intPos As Integer
         Dim aryFname As System.Array
 
@@ -1328,11 +1327,11 @@ ERR_END:
                 ' A piece qualifies when its first five characters are digits and the sixth is a
                 ' non-digit or the end, for example "06085" or "06085.mot". With several matches
                 ' the last wins; with none "" is returned.
-                ckstr1 = Mid(aryFname(i), 1, 5)
+                fnamePno = Mid(aryFname(i), 1, 5)
             End If
         Next
 
-        Return ckstr1
+        Return fnamePno
     End Function
 #Region "Button Click Event"
 
@@ -1450,8 +1449,8 @@ ERR_END:
     End Sub
 
     Private Sub cmbCOM_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbCOM.SelectedIndexChanged
-        Dim errMsg As String = ""
-        Dim Retz As Boolean
+        Dim strResp As String = ""
+        Dim retSts As Boolean
         Dim ws() As String
 
         Try
@@ -1484,41 +1483,41 @@ ERR_END:
             'FWで、ERRを返すミスがあるので、判断をコメント
             'VS RC,I,コマンドの戻りデータで判断
             '----- Check Read Data -----
-            Retz = SendCommand("RC,R,", errMsg)
-            If CheckSum(errMsg) = False _
-            Or GetCmdData(errMsg) = Chr(&H15) Then
+            retSts = SendCommand("RC,R,", strResp)
+            If CheckSum(strResp) = False _
+            Or GetCmdData(strResp) = Chr(&H15) Then
                 WriteLogList("Comm fail (RCR).", Color.Transparent)
             Else
-                ws = Split(GetCmdData(errMsg), ",")
+                ws = Split(GetCmdData(strResp), ",")
                 ' Only the first comma field of the RC,R data is shown as the model.
                 Me.txtModel.Text = ws(0)
             End If
 
             'IN
-            Retz = SendCommand("IN,R,", errMsg)
-            If CheckSum(errMsg) = False _
-            Or GetCmdData(errMsg) = Chr(&H15) Then
+            retSts = SendCommand("IN,R,", strResp)
+            If CheckSum(strResp) = False _
+            Or GetCmdData(strResp) = Chr(&H15) Then
                 WriteLogList("Comm fail (INR).", Color.Transparent)
             Else
-                Me.txtSerialNo.Text = GetCmdData(errMsg)
+                Me.txtSerialNo.Text = GetCmdData(strResp)
             End If
 
             '----- VP Read -----
-            Retz = SendCommand("VP,R,", errMsg)
-            If CheckSum(errMsg) = False _
-            Or GetCmdData(errMsg) = Chr(&H15) Then
+            retSts = SendCommand("VP,R,", strResp)
+            If CheckSum(strResp) = False _
+            Or GetCmdData(strResp) = Chr(&H15) Then
                 WriteLogList("Comm fail (VPR).", Color.Transparent)
             Else
-                Me.txtPnoNow.Text = GetCmdData(errMsg)
+                Me.txtPnoNow.Text = GetCmdData(strResp)
             End If
 
             '----- VS Read -----
-            Retz = SendCommand("VS,R,", errMsg)
-            If CheckSum(errMsg) = False _
-            Or GetCmdData(errMsg) = Chr(&H15) Then
+            retSts = SendCommand("VS,R,", strResp)
+            If CheckSum(strResp) = False _
+            Or GetCmdData(strResp) = Chr(&H15) Then
                 WriteLogList("Comm fail (VSR).", Color.Transparent)
             Else
-                Me.txtSumNow.Text = GetCmdData(errMsg)
+                Me.txtSumNow.Text = GetCmdData(strResp)
             End If
             compareVP()
 
@@ -1626,14 +1625,14 @@ ERR_END:
         ' Text after the last backslash; with no backslash, InStrRev gives 0 and the whole text is
         ' used.
         Dim fname As String = Mid(txtFilePath.Text, InStrRev(Me.txtFilePath.Text, "\") + 1)
-        Dim ckstr1 As String
+        Dim fnamePno As String
 
         WriteLogList(fname & " selected.", Color.Black)
 
-        ckstr1 = isInPno(fname)
+        fnamePno = GetPnoInFileName(fname)
 
-        If ckstr1 <> "" Then
-            Me.txtPnoNew.Text = ckstr1
+        If fnamePno <> "" Then
+            Me.txtPnoNew.Text = fnamePno
             Try
                 ' Deleted first so a stale result is never read. If CheckSum.exe writes nothing,
                 ' opening the file throws and the message box shows it.
