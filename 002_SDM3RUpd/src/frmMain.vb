@@ -404,12 +404,9 @@ Public Class frmMain
                 listedCOM(i) = cmbCOM.Items.Item(i)
             Next
 
-            Dim query As String
             Dim dep As String
-            'Setting search conditions
-            query = "root\CIMV2"
-            'ManagementObjectSearcher will search for the elements specified by "query".
-            Dim searcher As New System.Management.ManagementObjectSearcher(query, "SELECT * FROM Win32_USBControllerDevice")
+            'ManagementObjectSearcher will search for the elements specified by the query.
+            Dim searcher As New System.Management.ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_USBControllerDevice")
 
             Dim queryCollection As System.Management.ManagementObjectCollection = searcher.Get()
             Dim m As System.Management.ManagementObject
@@ -1079,8 +1076,8 @@ Public Class frmMain
                             strCmd = strCmd & binData
                         Next
                         '
-                        If writeCount < (FLASH_SIZE_PAGE) Then
-                            For i = writeCount To 255
+                        If writeCount < FLASH_SIZE_PAGE Then
+                            For i = writeCount To FLASH_SIZE_PAGE - 1
                                 strCmd = strCmd & "FF"
                             Next
                         End If
@@ -1102,7 +1099,7 @@ Public Class frmMain
                         ' Next Page.
                         sentPages = sentPages + 1
                         pageNo = pageNo + 1
-                        startAddr = startAddr + 256
+                        startAddr = startAddr + FLASH_SIZE_PAGE
 
                         'for Cancel
                         If m_Abort Then
@@ -1143,7 +1140,7 @@ Public Class frmMain
             '
             ' Write Whole Data ok? 
             If ret2Sts Then
-                intPercentage = "100"
+                intPercentage = 100
                 Me.pBar.Value = intPercentage
                 '
                 ' CMD "EN,E,"
@@ -1371,10 +1368,9 @@ ERR_END:
     Private Sub cmbCOM_Remove_(ByVal idx As Integer)
         cmbCOM.Items.RemoveAt(idx)
 
-        Dim e As New System.EventArgs
         ' Runs the selection handler so the shown data is refreshed, or cleared if the selection
         ' is gone.
-        cmbCOM_SelectedIndexChanged(New Object, e)
+        cmbCOM_SelectedIndexChanged(New Object, New System.EventArgs)
     End Sub
 
     Private Sub cmbCOM_Clear()
@@ -1649,10 +1645,9 @@ ERR_END:
 
                 Dim sr As New System.IO.StreamReader(m_ApplicationStartupPath & "\sum.txt", System.Text.Encoding.Default)
                 Dim ret As String = ""
-                Dim dummy As String = ""
 
-                dummy = sr.ReadLine()
-                dummy = sr.ReadLine()
+                sr.ReadLine()
+                sr.ReadLine()
                 ret = sr.ReadLine()
                 sr.Close()
                 ' The sum is read from the third line of the output, skipping its first character
